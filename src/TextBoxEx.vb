@@ -33,6 +33,11 @@ Public Class TextBoxEx
     Private m_Aver As String = ""
     Private m_ListaPesquisa As String = ""
     Private m_SimularEnter As Boolean = True
+    ' Windows' user32: Enter and Up send Tab and Shift+Tab through it.
+    Private Declare Sub keybd_event Lib "user32" (ByVal bVk As Byte, ByVal bScan As Byte, ByVal dwFlags As Integer, ByVal dwExtraInfo As Integer)
+    Private Const VK_TAB As Byte = &H9
+    Private Const VK_SHIFT As Byte = &H10
+    Private Const KEYEVENTF_KEYUP As Integer = &H2
 
     <CategoryAttribute("Dranolix"), _
     Description("Mesma função da propriedade Text. Só que aceita valores nulos e formata campos numéricos.")> _

@@ -1,0 +1,36 @@
+/* Stand-in for Windows' user32 under Mono: only keybd_event, which the control calls to send
+   Tab and Shift+Tab. The key goes to the X display through XTest, so Windows Forms receives it
+   as a real key. Build: gcc -shared -fPIC -o libuser32.so user32.c -lX11 -lXtst */
+#include <X11/Xlib.h>
+#include <X11/keysym.h>
+#include <X11/extensions/XTest.h>
+
+#define KEYEVENTF_KEYUP 2
+
+static Display *display;
+
+void keybd_event(unsigned char vk, unsigned char scan, int flags, int extra)
+{
+    KeySym sym;
+    KeyCode code;
+
+    switch (vk) {
+    case 0x09: sym = XK_Tab; break;
+    case 0x10: sym = XK_Shift_L; break;
+    default: return;
+    }
+    if (!display && !(display = XOpenDisplay(NULL)))
+        return;
+    code = XKeysymToKeycode(display, sym);
+    if (flags & KEYEVENTF_KEYUP) {
+        /* A non-modifier key was already released when it went down. */
+        if (sym == XK_Shift_L)
+            XTestFakeKeyEvent(display, code, False, CurrentTime);
+    } else {
+        XTestFakeKeyEvent(display, code, True, CurrentTime);
+        /* Windows does not repeat an injected key; X would, so it is released at once. */
+        if (sym != XK_Shift_L)
+            XTestFakeKeyEvent(display, code, False, CurrentTime);
+    }
+    XFlush(display);
+}
