@@ -535,11 +535,11 @@ Public Class TextBoxEx
         Else
             m_Tabela = Dados.Tables("Visao").Rows(0)
             ' A numeric CampoTela is read as a column index, so the default "1" shows the second
-            ' column; any other value is a column name.
+            ' column; any other value is a column name. A null description shows as empty.
             If IsNumeric(m_CampoTela) Then
-                m_txtNome.Text = m_Tabela(CInt(m_CampoTela))
+                m_txtNome.Text = m_Tabela(CInt(m_CampoTela)) & ""
             Else
-                m_txtNome.Text = m_Tabela(m_CampoTela)
+                m_txtNome.Text = m_Tabela(m_CampoTela) & ""
             End If
             byRetorno = True
         End If
@@ -652,6 +652,7 @@ Public Class TextBoxEx
         If e.KeyCode = Keys.Enter And Not e.Shift And Not e.Control And _
           Me.m_SimularEnter Then
             keybd_event(VK_TAB, 0, 0, 0)
+            keybd_event(VK_TAB, 0, KEYEVENTF_KEYUP, 0)
         End If
 
         If (m_Mascara <> "") Then

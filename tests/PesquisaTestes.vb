@@ -24,7 +24,7 @@ Public Class PesquisaTestes
         End Using
     End Sub
 
-    <Fact> Public Sub SelectComInterrogacaoCampoPorNomeVazioEDesabilitado()
+    <Fact> Public Sub SelectComInterrogacaoCampoPorNomeNuloVazioEDesabilitado()
         Dim Nome As New TextBox
         Dim Cliente As New TextBoxEx.TextBoxEx With {.Aver = "Cliente", .txtNome = Nome, .Base = Base, _
             .Sql = "Select Nome, Codigo from Clientes where Codigo = '?'", .CampoTela = "Nome"}
@@ -32,6 +32,9 @@ Public Class PesquisaTestes
             Cliente.Text = "7"
             Assert.True(Cliente.Verifica())
             Assert.Equal("João Lima", Nome.Text)
+            Cliente.Sql = "Select Null as Nome from Clientes where Codigo = ?"
+            Assert.True(Cliente.Verifica())
+            Assert.Equal("", Nome.Text)
             Cliente.Text = ""
             Assert.True(Cliente.Verifica())
             Assert.Equal("", Nome.Text)

@@ -22,15 +22,7 @@ void keybd_event(unsigned char vk, unsigned char scan, int flags, int extra)
     if (!display && !(display = XOpenDisplay(NULL)))
         return;
     code = XKeysymToKeycode(display, sym);
-    if (flags & KEYEVENTF_KEYUP) {
-        /* A non-modifier key was already released when it went down. */
-        if (sym == XK_Shift_L)
-            XTestFakeKeyEvent(display, code, False, CurrentTime);
-    } else {
-        XTestFakeKeyEvent(display, code, True, CurrentTime);
-        /* Windows does not repeat an injected key; X would, so it is released at once. */
-        if (sym != XK_Shift_L)
-            XTestFakeKeyEvent(display, code, False, CurrentTime);
-    }
+    /* A key stays down until its key-up, as on Windows. */
+    XTestFakeKeyEvent(display, code, !(flags & KEYEVENTF_KEYUP), CurrentTime);
     XFlush(display);
 }
