@@ -365,10 +365,10 @@ Public Class TextBoxEx
     End Property
 
     Public Function ENumerico(ByVal byObrigatorio As Boolean) As Boolean
-        Dim sTeste As String
+        Dim sFormato As String
 
         ENumerico = False
-        sTeste = "###,###,##0."
+        sFormato = "###,###,##0."
         ' Empty or non-numeric text becomes 0, so CDbl below cannot fail.
         If Len(Me.Text) = 0 Then Me.Text = 0
         If IsNumeric(Me.Text) Then
@@ -376,25 +376,25 @@ Public Class TextBoxEx
             Me.Text = 0
         End If
         If m_CasasDecimais = 0 Then
-            sTeste = "#############0"
+            sFormato = "#############0"
         Else
-            sTeste = "###,###,##0."
+            sFormato = "###,###,##0."
         End If
         ' This branch is reached only when ValorPadrao is set to "0" or "1" after CasasDecimais,
         ' because setting CasasDecimais to 4 sets ValorPadrao to "0,0000". Whole numbers then show
         ' no decimals, and fractions show three or four.
         If m_CasasDecimais = 4 And (m_ValorPadrao = "0" Or m_ValorPadrao = "1") Then
             If Me.Text <> Int(Me.Text) Then
-                sTeste = "###,###,##0.000#"
+                sFormato = "###,###,##0.000#"
             Else
-                sTeste = "###,###,##0"
+                sFormato = "###,###,##0"
             End If
         Else
-            sTeste = sTeste & New String("0"c, m_CasasDecimais)
+            sFormato = sFormato & New String("0"c, m_CasasDecimais)
         End If
         ' Format writes the culture's separators. With two decimals, "1234,5" becomes "1.234,50"
         ' where the decimal separator is a comma.
-        Me.Text = Format(CDbl(Me.Text), sTeste)
+        Me.Text = Format(CDbl(Me.Text), sFormato)
 
         ' Zero counts as missing only when byObrigatorio is True. LostFocus passes False, so only
         ' Verifica reports it.
@@ -602,14 +602,14 @@ Public Class TextBoxEx
     ''' are positions 3 and 6; any mismatch resets the field to the mask.
     ''' </summary>
     Public Sub ValidaMascara()
-        Dim exemp1 As String
+        Dim PosSeparador As Integer
         Dim Comparar As String = "/-\.|:"
         Dim Contador As Long
 
         For Contador = 1 To Len(m_Mascara)
-            exemp1 = InStr(Comparar, Mid(m_Mascara, Contador, 1), CompareMethod.Text)
+            PosSeparador = InStr(Comparar, Mid(m_Mascara, Contador, 1), CompareMethod.Text)
 
-            If exemp1 > 0 Then
+            If PosSeparador > 0 Then
                 If Mid(m_Mascara, Contador, 1) <> Mid(Me.Text, Contador, 1) Then
                     MsgBox("Conteúdo incompatível com o campo!", MsgBoxStyle.Critical, "Sistema Dranolix")
                     Me.Text = m_Mascara
