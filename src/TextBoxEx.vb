@@ -720,14 +720,14 @@ Public Class TextBoxEx
             e.Handled = True
         End If
 
-        ' Número is the only enum value above 0. In a decimal field the '.' key is turned into
-        ' ',', the decimal separator this control uses, as the "0,00" defaults show.
-        If CInt(m_TipoCampo) > 0 And m_CasasDecimais > 0 And CdKey = 46 Then
+        ' In a decimal field the '.' key is turned into ',', the decimal separator this control
+        ' uses, as the "0,00" defaults show.
+        If m_TipoCampo = TipoCampoConstants.Número And m_CasasDecimais > 0 And CdKey = 46 Then
             e.KeyChar = ","
             CdKey = 44
         End If
 
-        If CInt(m_TipoCampo) > 0 Then
+        If m_TipoCampo = TipoCampoConstants.Número Then
             If m_PermiteNegativo Then
                 ' '-' moves the sign to the front whatever the caret position; '+' removes it. The
                 ' whole text is then selected.
